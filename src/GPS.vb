@@ -1,0 +1,45 @@
+Imports System.Collections.Generic
+
+Public Class GPSpoint
+    Public lat, lng As Decimal
+End Class
+
+Public Class GPS
+    ''' <summary>
+    ''' Shared by all requests and held only in process memory.
+    ''' </summary>
+    Private Shared hat As Dictionary(Of String, GPSpoint) = New Dictionary(Of String, GPSpoint)
+
+    ''' <summary>
+    ''' CDec throws on empty or non-numeric text. An existing point is updated in place.
+    ''' </summary>
+    Public Shared Sub save(ByVal id As String, ByVal lat As String, ByVal lng As String)
+        ' Ids that differ only in case share one entry.
+        Dim str As String = id.ToLower()
+        If hat.ContainsKey(str) Then
+            hat(str).lat = CDec(lat)
+            hat(str).lng = CDec(lng)
+        Else
+            Dim pt As New GPSpoint()
+            pt.lat = CDec(lat)
+            pt.lng = CDec(lng)
+            hat.Add(str, pt)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' Returns Nothing if no point was saved for this id.
+    ''' </summary>
+    Public Shared Function find(ByVal id As String) As GPSpoint
+        Dim str As String = id.ToLower()
+        If hat.ContainsKey(str) Then
+            Return hat(str)
+        Else
+            Return Nothing
+        End If
+
+    End Function
+
+
+End Class

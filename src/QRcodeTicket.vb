@@ -1,0 +1,6 @@
+Public Class QRcodeTicket
+    Public ticket As String
+    Public Sub New()
+        ticket = ""
+    End Sub
+End Class
