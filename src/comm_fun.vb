@@ -108,7 +108,7 @@ Public Class comm_fun
 
     End Function
     Public Shared Function GetJasonTxt(ByVal to_user As String, ByVal msg As String) As String
-        Dim str As New Text.StringBuilder(1024)
+        Dim str As New System.Text.StringBuilder(1024)
         str.Append("{")
         ' Values are inserted as given, so callers must escape quotes and backslashes before
         ' calling.
@@ -121,7 +121,7 @@ Public Class comm_fun
         Return str.ToString
     End Function
     Public Shared Function GetJasonQRcode(ByVal scene_id As String) As String
-        Dim str As New Text.StringBuilder(1024)
+        Dim str As New System.Text.StringBuilder(1024)
         str.Append("{")
         str.Append("""action_name"": ""QR_LIMIT_SCENE"",")
         str.Append("""action_info"": {")
@@ -566,7 +566,7 @@ Public Class comm_fun
 
     Public Shared Function get_checkboxlist_value(ByRef CheckList As CheckBoxList) As String
         Dim i As Integer = 0
-        Dim strresult As New Text.StringBuilder("")
+        Dim strresult As New System.Text.StringBuilder("")
         For i = 0 To CheckList.Items.Count - 1
             If CheckList.Items(i).Selected Then
                 ' Selected values are joined with "/". For example values A and C give "A/C", and
@@ -582,7 +582,7 @@ Public Class comm_fun
 
     Public Shared Function get_checkboxlist_text(ByRef CheckList As CheckBoxList) As String
         Dim i As Integer = 0
-        Dim strresult As New Text.StringBuilder("")
+        Dim strresult As New System.Text.StringBuilder("")
         For i = 0 To CheckList.Items.Count - 1
             If CheckList.Items(i).Selected Then
                 If strresult.ToString.Length > 0 Then

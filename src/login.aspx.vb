@@ -92,7 +92,7 @@ Public Class login
             End If
 
 
-            Dim sb As New Text.StringBuilder(256)
+            Dim sb As New System.Text.StringBuilder(256)
             sb.Append("select * from wx_user where ur_user_id=@ur_user_id")
             sb.Append(";select * from wx_system")
             Dim cmd As SqlCommand

@@ -1,0 +1,116 @@
+Imports System.Net
+Imports System.Net.Http
+Imports System.Security.Cryptography
+
+''' <summary>
+''' The jobs that need no database, run against the site.
+''' </summary>
+Public Class PageTests
+
+    Private Shared Function signed(ByVal page As String) As String
+        Dim timestamp As String = "1700000000"
+        Dim nonce As String = "42"
+        Dim parts As New List(Of String) From {"YOUR_TOKEN", timestamp, nonce}
+        parts.Sort(StringComparer.Ordinal)
+        Dim hash As Byte() = SHA1.Create().ComputeHash(Text.Encoding.UTF8.GetBytes(String.Join("", parts)))
+        Dim signature As String = BitConverter.ToString(hash).Replace("-", "").ToLower()
+        Return page & "?signature=" & signature & "&timestamp=" & timestamp & "&nonce=" & nonce
+    End Function
+
+    Public Shared Function wechat_post(ByVal xml As String) As String
+        Dim site As New Site()
+        Return Site.body(site.post(signed("quavoVia.aspx"), New StringContent(xml, Text.Encoding.UTF8, "text/xml")))
+    End Function
+
+    Public Shared Function wechat_event(ByVal sender As String, ByVal inner As String) As String
+        Return wechat_post("<xml><ToUserName>gh_weixin</ToUserName><FromUserName>" & sender & "</FromUserName><CreateTime>1700000000</CreateTime><MsgType>event</MsgType>" & inner & "</xml>")
+    End Function
+
+    <Fact>
+    Public Sub default_page_shows_its_markup()
+        Dim response As HttpResponseMessage = New Site().get_page("Default.aspx")
+        Assert.Equal(HttpStatusCode.OK, response.StatusCode)
+        Assert.Contains("id=""form1""", Site.body(response))
+    End Sub
+
+    <Fact>
+    Public Sub verify_code_is_a_png_kept_in_the_session()
+        Dim site As New Site()
+        Dim response As HttpResponseMessage = site.get_page("VerifyCode.aspx")
+        Assert.Equal("image/png", response.Content.Headers.ContentType.MediaType)
+        Dim bytes As Byte() = response.Content.ReadAsByteArrayAsync().Result
+        Assert.Equal(New Byte() {137, 80, 78, 71}, bytes.Take(4).ToArray())
+        Assert.NotNull(site.Cookies.GetCookies(New Uri(Site.Root))("ASP.NET_SessionId"))
+    End Sub
+
+    <Fact>
+    Public Sub url_check_echoes_only_a_good_signature()
+        Dim site As New Site()
+        Assert.Equal("hello", Site.body(site.get_page(signed("quavoVia.aspx") & "&echostr=hello")))
+        Assert.Equal("error", Site.body(site.get_page("quavoVia.aspx?signature=bad&timestamp=1700000000&nonce=42&echostr=hello")))
+    End Sub
+
+    <Fact>
+    Public Sub unsigned_message_gets_error()
+        Dim site As New Site()
+        Dim response As HttpResponseMessage = site.post("quavoVia.aspx", New StringContent("<xml/>"))
+        Assert.Equal("error", Site.body(response))
+    End Sub
+
+    <Fact>
+    Public Sub text_message_gets_the_fixed_reply()
+        Dim reply As String = wechat_post("<xml><ToUserName>gh_weixin</ToUserName><FromUserName>o_text</FromUserName><CreateTime>1700000000</CreateTime><MsgType>text</MsgType><Content>hi</Content></xml>")
+        Assert.Contains("<ToUserName><![CDATA[o_text]]></ToUserName>", reply)
+        Assert.Contains("<MsgType><![CDATA[text]]></MsgType>", reply)
+        Assert.Contains("AP123456", reply)
+    End Sub
+
+    <Fact>
+    Public Sub subscribe_and_scan_get_the_welcome_news()
+        Dim reply As String = wechat_event("o_new", "<Event>subscribe</Event>")
+        Assert.Contains("<ArticleCount>3</ArticleCount>", reply)
+        Assert.Contains("DELL", reply)
+        Assert.Contains("DELL", wechat_event("o_new", "<Event>SCAN</Event><EventKey>qrscene_1</EventKey>"))
+    End Sub
+
+    <Fact>
+    Public Sub click_register_gets_the_register_news()
+        Dim reply As String = wechat_event("o_reg", "<Event>CLICK</Event><EventKey>register</EventKey>")
+        Assert.Contains("<MsgType><![CDATA[news]]></MsgType>", reply)
+        Assert.Contains("iphone2.JPG", reply)
+        Assert.DoesNotContain("DELL", reply)
+    End Sub
+
+    <Fact>
+    Public Sub main_sends_a_visitor_without_sign_in_to_login()
+        Dim response As HttpResponseMessage = New Site().get_page("main.aspx")
+        Assert.Equal(HttpStatusCode.Found, response.StatusCode)
+        Assert.EndsWith("/login.aspx", response.Headers.Location.ToString())
+    End Sub
+
+    <Fact>
+    Public Sub main_shows_title_user_and_switches_panels()
+        Dim site As New Site()
+        site.set_cookie("user_id", "E9001")
+        site.set_cookie("user_name", WebUtility.UrlEncode("王五"))
+        site.set_cookie("function_right", WebUtility.UrlEncode("P002,X1"))
+        Dim html As String = Site.body(site.get_page("main.aspx"))
+        Assert.Contains(">个人资料</span>", html)
+        Assert.Contains(">王五</span>", html)
+        Assert.Contains("id=""pnl_salary""", html)
+        Assert.DoesNotContain("id=""pnl_profile""", html)
+
+        html = Site.body(site.submit("main.aspx", "__EVENTTARGET", "Navigate1$rpt_link$ctl01$lnk"))
+        Assert.Contains("id=""pnl_profile""", html)
+        Assert.DoesNotContain("id=""pnl_salary""", html)
+    End Sub
+
+    <Fact>
+    Public Sub main_sends_a_user_without_the_right_to_noright()
+        Dim site As New Site()
+        site.set_cookie("user_id", "E9001")
+        site.set_cookie("function_right", "X1")
+        Assert.EndsWith("/noright.htm", site.get_page("main.aspx").Headers.Location.ToString())
+    End Sub
+
+End Class
