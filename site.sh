@@ -39,7 +39,7 @@ background() {
 wait_for() {
     local i
     for i in $(seq 1 120); do
-        curl -s -o /dev/null "$1" && return 0
+        curl -sf -o /dev/null "$1" && return 0
         sleep 1
     done
     echo "no answer from $1" >&2
@@ -68,20 +68,30 @@ http {
     }
 }
 CONF
+    background sqlserver mono "$ROOT/stubs/SqlServer/bin/SqlServer.exe" "$ROOT/src/App_Data/WeiXin.sql" "$ROOT/stubs/SqlServer/demo.sql"
+    rm -rf "$RUN/mail"
+    background mail /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$RUN/mail"
     MONO_IOMAP=all background fastcgi fastcgi-mono-server4 "/applications=/:$ROOT/src" /socket=tcp:127.0.0.1:9000
     nginx -p "$RUN/nginx/" -c "$RUN/nginx/nginx.conf"
     wait_for http://127.0.0.1:8080/Default.aspx
     echo "WeiXin: http://127.0.0.1:8080/login.aspx"
 }
 
+build() {
+    local project
+    for project in "$@" stubs/SqlServer/SqlServer.vbproj; do
+        dotnet build "$ROOT/$project" -nologo -v quiet
+    done
+}
+
 install_missing
 case "${1:-}" in
     start)
-        dotnet build "$ROOT/src/WeiXin.vbproj" -nologo
+        build src/WeiXin.vbproj
         start_site
         ;;
     test)
-        dotnet build "$ROOT/tests/WeiXin.Tests/WeiXin.Tests.vbproj" -nologo
+        build tests/WeiXin.Tests/WeiXin.Tests.vbproj
         start_site
         trap stop_site EXIT
         packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')

@@ -68,9 +68,9 @@ Public Class SystemParameter
     End Function
 
 
-    '密码有效期
+    'SMTP服务器
     Public Shared Function SmtpServer() As String
-        Return GetCacheByModel("PAYROLL_SY_PASSWORD_PERIOD", "SY_PASSWORD_PERIOD")
+        Return GetCacheByModel("PAYROLL_SY_SMTP", "SY_SMTP")
     End Function
 
 End Class

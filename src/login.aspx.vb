@@ -58,7 +58,7 @@ Public Class login
 
                     If win = url.ToLower() OrElse win = ip.ToLower() Then
 
-                        For index As Integer = 1 To Request.Form.Keys.Count - 1
+                        For index As Integer = 0 To Request.Form.Keys.Count - 1
                             If Request.Form.Keys.Item(index) = "txt_UserID" Then
                                 RedirectLogin(Request.Form.Item(index))
                                 Exit Sub
@@ -95,6 +95,7 @@ Public Class login
             Dim sb As New System.Text.StringBuilder(256)
             sb.Append("select * from wx_user where ur_user_id=@ur_user_id")
             sb.Append(";select * from wx_system")
+            sb.Append(";select * from e_system")
             Dim cmd As SqlCommand
             Dim par As List(Of SqlParameter) = New List(Of SqlParameter)()
             par.Add(New SqlParameter("@ur_user_id", LoginUserID))

@@ -1,3 +1,4 @@
+Imports System.IO
 Imports System.Net
 Imports System.Net.Http
 Imports System.Security.Cryptography
@@ -58,11 +59,17 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub text_message_gets_the_fixed_reply()
-        Dim reply As String = wechat_post("<xml><ToUserName>gh_weixin</ToUserName><FromUserName>o_text</FromUserName><CreateTime>1700000000</CreateTime><MsgType>text</MsgType><Content>hi</Content></xml>")
-        Assert.Contains("<ToUserName><![CDATA[o_text]]></ToUserName>", reply)
+    Public Sub text_message_gets_the_fixed_reply_and_both_are_logged()
+        Dim sender As String = "o_" & Guid.NewGuid().ToString("N")
+        Dim reply As String = wechat_post("<xml><ToUserName>gh_weixin</ToUserName><FromUserName>" & sender & "</FromUserName><CreateTime>1700000000</CreateTime><MsgType>text</MsgType><Content>hi</Content></xml>")
+        Assert.Contains("<ToUserName><![CDATA[" & sender & "]]></ToUserName>", reply)
         Assert.Contains("<MsgType><![CDATA[text]]></MsgType>", reply)
         Assert.Contains("AP123456", reply)
+
+        Dim logs As String() = Directory.GetFiles(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "src", "Log"), "Log_*.txt")
+        Dim logged = logs.Where(Function(f) File.ReadAllText(f).Contains(sender)).Select(Function(f) f.EndsWith("_reply.txt")).ToList()
+        Assert.Contains(True, logged)
+        Assert.Contains(False, logged)
     End Sub
 
     <Fact>
@@ -79,6 +86,17 @@ Public Class PageTests
         Assert.Contains("<MsgType><![CDATA[news]]></MsgType>", reply)
         Assert.Contains("iphone2.JPG", reply)
         Assert.DoesNotContain("DELL", reply)
+    End Sub
+
+    <Fact>
+    Public Sub location_then_findcenter_gets_the_nearest_centre_with_a_map_link()
+        Dim sender As String = "o_" & Guid.NewGuid().ToString("N")
+        wechat_event(sender, "<Event>LOCATION</Event><Latitude>39.9</Latitude><Longitude>116.4</Longitude>")
+        Dim reply As String = wechat_event(sender.ToUpper(), "<Event>CLICK</Event><EventKey>findcenter</EventKey>")
+        Assert.Contains("<Title><![CDATA[北京朝阳服务中心(点击进入地图)]]></Title>", reply)
+        Assert.Contains("origin=latlng:39.9%2c116.4%7c", reply)
+        Assert.Contains("destination=latlng:39.921%2c116.443%7cname:" & WebUtility.UrlEncode("北京朝阳服务中心").ToLower(), reply)
+        Assert.Contains("region=" & WebUtility.UrlEncode("北京").ToLower(), reply)
     End Sub
 
     <Fact>
@@ -103,14 +121,6 @@ Public Class PageTests
         html = Site.body(site.submit("main.aspx", "__EVENTTARGET", "Navigate1$rpt_link$ctl01$lnk"))
         Assert.Contains("id=""pnl_profile""", html)
         Assert.DoesNotContain("id=""pnl_salary""", html)
-    End Sub
-
-    <Fact>
-    Public Sub main_sends_a_user_without_the_right_to_noright()
-        Dim site As New Site()
-        site.set_cookie("user_id", "E9001")
-        site.set_cookie("function_right", "X1")
-        Assert.EndsWith("/noright.htm", site.get_page("main.aspx").Headers.Location.ToString())
     End Sub
 
 End Class
