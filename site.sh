@@ -71,6 +71,10 @@ CONF
     background sqlserver mono "$ROOT/stubs/SqlServer/bin/SqlServer.exe" "$ROOT/src/App_Data/WeiXin.sql" "$ROOT/stubs/SqlServer/demo.sql"
     rm -rf "$RUN/mail"
     background mail /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$RUN/mail"
+    rm -rf "$RUN/wechat"
+    mkdir -p "$RUN/wechat"
+    cp "$ROOT/stubs/WeiXinApi/account.json" "$RUN/wechat/"
+    background wechat mono "$ROOT/stubs/WeiXinApi/bin/WeiXinApi.exe" "$RUN/wechat"
     MONO_IOMAP=all background fastcgi fastcgi-mono-server4 "/applications=/:$ROOT/src" /socket=tcp:127.0.0.1:9000
     nginx -p "$RUN/nginx/" -c "$RUN/nginx/nginx.conf"
     wait_for http://127.0.0.1:8080/Default.aspx
@@ -79,7 +83,7 @@ CONF
 
 build() {
     local project
-    for project in "$@" stubs/SqlServer/SqlServer.vbproj; do
+    for project in "$@" stubs/SqlServer/SqlServer.vbproj stubs/WeiXinApi/WeiXinApi.vbproj; do
         dotnet build "$ROOT/$project" -nologo -v quiet
     done
 }

@@ -17,7 +17,7 @@ Public Class test2
 
     Protected Sub btn_get_token_Click(sender As Object, e As EventArgs) Handles btn_get_token.Click
         Try
-            Dim url As String = "https://api.weixin.qq.com/cgi-bin/token?grant_type=client_credential&appid=YOUR_APP_ID&secret=YOUR_APP_SECRET"
+            Dim url As String = System.Configuration.ConfigurationManager.AppSettings("WeiXinApiUrl") & "/cgi-bin/token?grant_type=client_credential&appid=YOUR_APP_ID&secret=YOUR_APP_SECRET"
             Dim query As String = ""
             Dim ret As String = comm_fun.GetDataFromUrl(url, query)
             Response.Write(ret & "<br>" & vbCrLf)
@@ -46,7 +46,7 @@ Public Class test2
                 Dim open_id As String = item.Value
                 token = GetToken()
                 json = GetJasonTxt(open_id, "示例商贸公司本月将有多项优惠活动，详情请访问网站查看，谢谢！")
-                url = "https://api.weixin.qq.com/cgi-bin/message/custom/send?access_token=" & token
+                url = System.Configuration.ConfigurationManager.AppSettings("WeiXinApiUrl") & "/cgi-bin/message/custom/send?access_token=" & token
                 ans = GetDataFromUrl(url, json)
                 result = JsonConvert.DeserializeObject(Of ActionResult)(ans)
                 If result.errcode = "0" Then
@@ -76,7 +76,7 @@ Public Class test2
 
         token = GetToken()
         json = GetJasonQRcode(scene_id)
-        url = "https://api.weixin.qq.com/cgi-bin/qrcode/create?access_token=" & token
+        url = System.Configuration.ConfigurationManager.AppSettings("WeiXinApiUrl") & "/cgi-bin/qrcode/create?access_token=" & token
 
         ans = GetDataFromUrl(url, json)
         code = JsonConvert.DeserializeObject(Of QRcodeTicket)(ans)
@@ -98,7 +98,7 @@ Public Class test2
     Protected Sub btn_get_user_list_Click(sender As Object, e As EventArgs) Handles btn_get_user_list.Click
         Try
             Dim token As String = GetToken()
-            Dim url As String = "https://api.weixin.qq.com/cgi-bin/user/get?access_token=" & token
+            Dim url As String = System.Configuration.ConfigurationManager.AppSettings("WeiXinApiUrl") & "/cgi-bin/user/get?access_token=" & token
             Dim query As String = ""
             Dim ret As String = GetDataFromUrl(url, query)
             Dim openlist As OpenList
@@ -123,7 +123,7 @@ Public Class test2
             For Each item As ListItem In ListBox1.Items
                 Dim open_id As String = item.Value
                 Dim token As String = GetToken()
-                Dim url As String = "https://api.weixin.qq.com/cgi-bin/user/info?access_token=" & token & "&openid=" & open_id & "&lang=zh_CN"
+                Dim url As String = System.Configuration.ConfigurationManager.AppSettings("WeiXinApiUrl") & "/cgi-bin/user/info?access_token=" & token & "&openid=" & open_id & "&lang=zh_CN"
                 Dim query As String = ""
                 Dim ret As String = GetDataFromUrl(url, query)
                 Dim info As UserInfo
@@ -152,7 +152,7 @@ Public Class test2
         Try
             Dim token As String = GetToken()
             Dim json As String = CreateMenu2()
-            Dim url As String = "https://api.weixin.qq.com/cgi-bin/menu/create?access_token=" & token
+            Dim url As String = System.Configuration.ConfigurationManager.AppSettings("WeiXinApiUrl") & "/cgi-bin/menu/create?access_token=" & token
             Dim ans As String = GetDataFromUrl(url, json)
             Dim result As ActionResult = JsonConvert.DeserializeObject(Of ActionResult)(ans)
             If result.errcode = "0" Then

@@ -40,7 +40,13 @@ Public Class Site
     ''' Opens the page, then posts its form back with the page's hidden fields and the given ones.
     ''' </summary>
     Public Function submit(ByVal path As String, ByVal ParamArray fields() As String) As HttpResponseMessage
-        Dim html As String = body(get_page(path))
+        Return post_back(path, body(get_page(path)), fields)
+    End Function
+
+    ''' <summary>
+    ''' Posts back the form of a page already shown, with its hidden fields and the given ones.
+    ''' </summary>
+    Public Function post_back(ByVal path As String, ByVal html As String, ByVal ParamArray fields() As String) As HttpResponseMessage
         Dim form As New Dictionary(Of String, String)
         For Each m As Match In Regex.Matches(html, "<input type=""hidden"" name=""(__\w+)"" id=""\w+"" value=""([^""]*)""")
             form(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
