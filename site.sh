@@ -8,7 +8,7 @@ RUN=$ROOT/.run
 
 install_missing() {
     local missing="" p
-    for p in mono-complete mono-fastcgi-server4 nginx-light python3-aiosmtpd; do
+    for p in mono-complete mono-fastcgi-server4 nginx-light python3-aiosmtpd curl; do
         dpkg -s "$p" >/dev/null 2>&1 || missing="$missing $p"
     done
     if [ -n "$missing" ]; then
@@ -24,7 +24,6 @@ stop_site() {
         kill "$(cat "$f")" 2>/dev/null || true
         rm -f "$f"
     done
-    [ -f "$RUN/nginx/nginx.pid" ] && nginx -p "$RUN/nginx/" -c "$RUN/nginx/nginx.conf" -s quit 2>/dev/null || true
     sleep 1
 }
 
@@ -50,7 +49,7 @@ start_site() {
     stop_site
     mkdir -p "$RUN/nginx"
     cat >"$RUN/nginx/nginx.conf" <<CONF
-pid $RUN/nginx/nginx.pid;
+pid $RUN/nginx.pid;
 error_log $RUN/nginx/error.log;
 events {}
 http {
@@ -96,8 +95,8 @@ case "${1:-}" in
         ;;
     test)
         build tests/WeiXin.Tests/WeiXin.Tests.vbproj
-        start_site
         trap stop_site EXIT
+        start_site
         packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages: //')
         status=0
         mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \

@@ -1,6 +1,7 @@
 ''' <summary>
 ''' The signed-in user's values, kept in HTTP cookies. Values are UrlEncoded when written, like the
-''' PS_PAYROLL_CENTER cookie that login sets, and read back as they are.
+''' PS_PAYROLL_CENTER cookie that login sets, and read back as they are (pagetitle decodes the user's
+''' id and name), but for function_right, which its readers split on ",".
 ''' </summary>
 Public Class Cookies
 
@@ -35,7 +36,7 @@ Public Class Cookies
     End Property
 
     ''' <summary>
-    ''' The user's function codes joined with ",".
+    ''' The user's function codes joined with ",", read back decoded.
     ''' </summary>
     Public Shared Property function_right() As String
         Get

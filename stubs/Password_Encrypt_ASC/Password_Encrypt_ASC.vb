@@ -13,7 +13,7 @@ Public Class Password_Encrypt_ASC
         End If
         Dim result As New System.Text.StringBuilder(stored.Length \ 3)
         For i As Integer = 0 To stored.Length - 1 Step 3
-            result.Append(Chr(Integer.Parse(stored.Substring(i, 3), Globalization.NumberStyles.None)))
+            result.Append(ChrW(Integer.Parse(stored.Substring(i, 3), Globalization.NumberStyles.None)))
         Next
         Return result.ToString()
     End Function
