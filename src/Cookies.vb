@@ -47,10 +47,7 @@ Public Class Cookies
         End Set
     End Property
 
-    Public Shared Property IsPasswordOverdue() As Boolean
-        Get
-            Return comm_fun.convert_to_boolean(get_value("IsPasswordOverdue"))
-        End Get
+    Public Shared WriteOnly Property IsPasswordOverdue() As Boolean
         Set(ByVal value As Boolean)
             set_value("IsPasswordOverdue", value.ToString())
         End Set
