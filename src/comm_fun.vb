@@ -550,7 +550,7 @@ Public Class comm_fun
 
     Public Shared Sub bind_checkboxlist(ByVal Mstrsql As String, ByRef chkl_obj As CheckBoxList, ByVal text_field As String, ByVal value_field As String, ByVal cn As SqlClient.SqlConnection, ByVal IsInsertBlank As Boolean, Optional ByVal list As SqlClient.SqlParameter() = Nothing)
         Dim mds As New Data.DataSet
-        mds = comm_fun.getds(Mstrsql, cn)
+        mds = comm_fun.getds(Mstrsql, cn, list)
         If mds.Tables.Count > 0 Then
             chkl_obj.DataSource = mds.Tables(0)
             chkl_obj.DataTextField = text_field
@@ -1225,7 +1225,7 @@ Public Class comm_fun
             'End 第2步，进行文件名敏感检查
 
 
-            Dim strArrImageExtensions() As String = fn_convert_to_file_extension_string(enumFileExtensionType.GeneralImage).Split(New String() {";;"}, StringSplitOptions.RemoveEmptyEntries)
+            Dim strArrImageExtensions() As String = fn_convert_to_file_extension_string(enumFileExtensionType.GeneralImage).Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
             For Each temp_image_ext As String In strArrImageExtensions
                 If strFullFileName.IndexOf(temp_image_ext) <> -1 Then
 

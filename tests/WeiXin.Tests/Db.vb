@@ -4,7 +4,7 @@ Imports System.Data.SqlClient
 ''' Reads and writes the site's data through the SQL Server stand-in, as the site does.
 ''' </summary>
 Public Class Db
-    Private Const Connection As String = "Data Source=127.0.0.1,1433;Initial Catalog=WeiXin;User ID=weixin;Password=weixin;Encrypt=false"
+    Public Const Connection As String = "Data Source=127.0.0.1,1433;Initial Catalog=WeiXin;User ID=weixin;Password=weixin;Encrypt=false"
 
     Public Shared Function scalar(ByVal sql As String, ByVal ParamArray values() As Object) As Object
         Using cn As New SqlConnection(Connection)

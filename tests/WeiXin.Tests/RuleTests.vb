@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.Web.UI.WebControls
 Imports Newtonsoft.Json.Linq
 
@@ -136,6 +137,15 @@ Public Class RuleTests
         comm_fun.set_checkboxlist("A/C", list)
         Assert.Equal("A/C", comm_fun.get_checkboxlist_value(list))
         Assert.False(list.Items(1).Selected)
+    End Sub
+
+    <Fact>
+    Public Sub checkbox_list_binds_with_sql_parameters()
+        Dim list As New CheckBoxList()
+        comm_fun.bind_checkboxlist("select fn_code, fn_desc from e_payroll_function where fn_group=@g order by fn_code", list, "fn_desc", "fn_code", New SqlConnection(Db.Connection), False, {New SqlParameter("@g", "B")})
+        Assert.Equal(2, list.Items.Count)
+        Assert.Equal("P001", list.Items(0).Value)
+        Assert.Equal("P002", list.Items(1).Value)
     End Sub
 
     <Fact>
