@@ -196,11 +196,11 @@ Public Class VerifyCode
         Select Case z.ToString
             Case "1"
                 RndQuest = x.ToString & " + " & y.ToString & " =  "
-                RndQuest = RndQuest & (x + y).ToString
+                RndQuest = RndQuest & "?"
             Case "2"
                 If (x > 10 And y < 10) Or (x < 10 And y > 10) Or (x < 10 And y < 10) Then
                     RndQuest = x.ToString & " x " & y.ToString & " =  "
-                    RndQuest = RndQuest & (x * y).ToString
+                    RndQuest = RndQuest & "?"
                 Else
                     Dim xx, yy As Integer
 
@@ -208,7 +208,7 @@ Public Class VerifyCode
 
                     yy = wx.Next(1, 10)
                     RndQuest = xx.ToString & " x " & yy.ToString & " =  "
-                    RndQuest = RndQuest & (xx * yy).ToString
+                    RndQuest = RndQuest & "?"
                 End If
         End Select
 

@@ -419,6 +419,7 @@ Public Class comm_fun
                 Mcmd.Dispose()
                 cn.Close()
             End If
+            Mcmd.Parameters.Clear()
             Return False
         End Try
 
@@ -469,11 +470,13 @@ Public Class comm_fun
         End If
 
         Try
-            ' NULL, DBNull and an empty result all become "". Errors below also return "", so
-            ' callers cannot tell these cases apart.
+            ' NULL, DBNull and an empty result all become "". Errors are passed on to the caller.
             strResult = comm_fun.convert_string(Mcmd.ExecuteScalar)
             Mcmd.Parameters.Clear()
             Mcmd.Dispose()
+            If bNeedCloseConn Then
+                cn.Close()
+            End If
 
             Return strResult
         Catch ex As Exception
@@ -482,7 +485,7 @@ Public Class comm_fun
                 cn.Close()
             End If
 
-            Return ""
+            Throw
         End Try
     End Function
 
@@ -1019,9 +1022,9 @@ Public Class comm_fun
             Return "密码中有无效字符"
         End If
 
-        ' Length is counted in ANSI bytes. check_chinese has already refused characters above
+        ' Length is counted in characters. check_chinese has already refused characters above
         ' U+00FF.
-        Dim length As Integer = System.Text.Encoding.Default.GetByteCount(str_pwd)
+        Dim length As Integer = str_pwd.Length
 
         If length < 6 Then
             Return "密码最小的长度为6位 "
@@ -1210,7 +1213,7 @@ Public Class comm_fun
             For Each temp_item As String In strArrSensitiveName
                 ' This is a substring search over the whole name, so "report.zip.pdf" is rejected
                 ' even when ".pdf" is allowed.
-                If strFullFileName.IndexOf(temp_item) <> -1 Then
+                If strFullFileName.ToLower().IndexOf(temp_item) <> -1 Then
                     blnCanUpload = False
                     Exit For
 
@@ -1227,7 +1230,7 @@ Public Class comm_fun
 
             Dim strArrImageExtensions() As String = fn_convert_to_file_extension_string(enumFileExtensionType.GeneralImage).Split(New String() {";"}, StringSplitOptions.RemoveEmptyEntries)
             For Each temp_image_ext As String In strArrImageExtensions
-                If strFullFileName.IndexOf(temp_image_ext) <> -1 Then
+                If strFullFileName.ToLower().IndexOf(temp_image_ext) <> -1 Then
 
                     If Not CheckIsImage(bfu_upload_file) Then
                         strReturn = "上传文件扩展名为图片类型，但文件并非为图片，禁止上传"
@@ -1317,7 +1320,7 @@ Public Class comm_fun
     Public Shared Sub RegisterScript(ByVal p As Web.UI.Page, ByVal script_name As String, ByVal msg As String)
         Dim cstype As Type = p.GetType()
         Dim cs As ClientScriptManager = p.ClientScript
-        If Not cs.IsStartupScriptRegistered(cstype, "") Then
+        If Not cs.IsStartupScriptRegistered(cstype, script_name) Then
             cs.RegisterStartupScript(cstype, script_name, msg, True)
         End If
     End Sub
@@ -1344,6 +1347,7 @@ Public Class comm_fun
         Dim mSmtp As New System.Net.Mail.SmtpClient
         mSmtp.DeliveryMethod = System.Net.Mail.SmtpDeliveryMethod.Network
         mSmtp.Host = smtpServer
+        mSmtp.Credentials = New System.Net.NetworkCredential(EmailFrom, PWD)
 
         Dim mMessage As New System.Net.Mail.MailMessage()
         mMessage.From = New System.Net.Mail.MailAddress(EmailFrom)
@@ -1411,6 +1415,7 @@ Public Class comm_fun
         mMessage.BodyEncoding = System.Text.Encoding.UTF8
         mMessage.IsBodyHtml = True
         mSmtp.Send(mMessage)
+        mMessage.Dispose()
     End Sub
 
 End Class

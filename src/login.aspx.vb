@@ -397,7 +397,7 @@ Public Class login
             sql = "select count(*) as login_count from E_TRACE_LOG where tl_user_id=@user_id and tl_function='LOGIN' and tl_success=0 and tl_create_date>=@today_date and tl_remark not in ('User Inactive','Verify Code Error')"
         Else
             Dim date_lastActiveDate As Date = lastActiveDate
-            If date_lastActiveDate.ToShortDateString < todayDate Then
+            If Format(date_lastActiveDate, "yyyy-MM-dd 00:00:00") < todayDate Then
                 sql = "select count(*) as login_count from E_TRACE_LOG where tl_user_id=@user_id and tl_function='LOGIN' and tl_success=0 and tl_create_date>=@today_date and tl_remark not in ('User Inactive','Verify Code Error')"
             Else
                 sql = "select count(*) as login_count from E_TRACE_LOG left join e_user on tl_user_id=ur_user_id where tl_user_id=@user_id and tl_function='LOGIN' and tl_success=0 and tl_create_date>=UR_LAST_ACTIVE_DATE and tl_remark not in ('User Inactive','Verify Code Error')"

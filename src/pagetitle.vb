@@ -25,28 +25,26 @@ Public MustInherit Class pagetitle
         'en 如果在初始化用户控件时需要任何设计器所不支持的，将其添加到此处。 
         '检查session有效性2012年1月11日
 
-        If Not Me.Page.IsPostBack Then
-            If Cookies.IsExpired() Then
-                Response.Redirect("~/login.aspx")
-            End If
-            '检查权限2012年1月11日
-            Dim list As New List(Of String)
-            list = fn_get_user_function_right_list()
-            Dim bl_has_right As Boolean = False
-            For Each str_user_fun_right As String In list
-                If Me.FunctionCode.IndexOf(str_user_fun_right) <> -1 Then
-                    bl_has_right = True
-                    Me.lbl_fun_title.Text = fn_get_function_desc(str_user_fun_right)
-                End If
-            Next
-
-            If bl_has_right = False Then
-                Response.Redirect("~/noright.htm")
-            End If
-
-            Me.lbl_user_center.Text = Server.UrlDecode(Cookies.user_id)
-            Me.lbl_user_name.Text = Server.UrlDecode(Cookies.user_name)
+        If Cookies.IsExpired() Then
+            Response.Redirect("~/login.aspx")
         End If
+        '检查权限2012年1月11日
+        Dim list As New List(Of String)
+        list = fn_get_user_function_right_list()
+        Dim bl_has_right As Boolean = False
+        For Each str_user_fun_right As String In list
+            If ("," & Me.FunctionCode & ",").IndexOf("," & str_user_fun_right & ",") <> -1 Then
+                bl_has_right = True
+                Me.lbl_fun_title.Text = fn_get_function_desc(str_user_fun_right)
+            End If
+        Next
+
+        If bl_has_right = False Then
+            Response.Redirect("~/noright.htm")
+        End If
+
+        Me.lbl_user_center.Text = Server.UrlDecode(Cookies.user_id)
+        Me.lbl_user_name.Text = Server.UrlDecode(Cookies.user_name)
     End Sub
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load

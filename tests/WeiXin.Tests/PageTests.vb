@@ -42,6 +42,10 @@ Public Class PageTests
         Dim bytes As Byte() = response.Content.ReadAsByteArrayAsync().Result
         Assert.Equal(New Byte() {137, 80, 78, 71}, bytes.Take(4).ToArray())
         Assert.NotNull(site.Cookies.GetCookies(New Uri(Site.Root))("ASP.NET_SessionId"))
+
+        Dim question As String() = Split(VerifyCode.RndNumber(), " ")
+        Dim answer As Integer = If(question(1) = "x", CInt(question(0)) * CInt(question(2)), CInt(question(0)) + CInt(question(2)))
+        Assert.NotEqual(answer.ToString(), question.Last())
     End Sub
 
     <Fact>
@@ -104,6 +108,9 @@ Public Class PageTests
         Dim response As HttpResponseMessage = New Site().get_page("main.aspx")
         Assert.Equal(HttpStatusCode.Found, response.StatusCode)
         Assert.EndsWith("/login.aspx", response.Headers.Location.ToString())
+
+        Dim postback As New FormUrlEncodedContent(New Dictionary(Of String, String) From {{"__EVENTTARGET", ""}})
+        Assert.EndsWith("/login.aspx", New Site().post("main.aspx", postback).Headers.Location.ToString())
     End Sub
 
     <Fact>
@@ -121,6 +128,11 @@ Public Class PageTests
         html = Site.body(site.submit("main.aspx", "__EVENTTARGET", "Navigate1$rpt_link$ctl01$lnk"))
         Assert.Contains("id=""pnl_profile""", html)
         Assert.DoesNotContain("id=""pnl_salary""", html)
+
+        Dim part_of_a_code As New Site()
+        part_of_a_code.set_cookie("user_id", "E9001")
+        part_of_a_code.set_cookie("function_right", "P00")
+        Assert.EndsWith("/noright.htm", part_of_a_code.get_page("main.aspx").Headers.Location.ToString())
     End Sub
 
 End Class

@@ -149,6 +149,25 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub execute_scalar_closes_its_connection_and_passes_errors_on()
+        Dim cn As New SqlConnection(Db.Connection)
+        Dim parameters As New Queue(Of SqlParameter)
+        parameters.Enqueue(New SqlParameter("@c", "GZ01"))
+        Assert.Equal("GZ01", comm_fun.ExecuteScalar("select ce_code from e_center where ce_code=@c", cn, parameters))
+        Assert.Equal(ConnectionState.Closed, cn.State)
+        Assert.ThrowsAny(Of Exception)(Function() comm_fun.ExecuteScalar("select ce_code from no_such_table", cn))
+        Assert.Equal(ConnectionState.Closed, cn.State)
+    End Sub
+
+    <Fact>
+    Public Sub script_registers_under_its_own_name_after_an_alert()
+        Dim page As New System.Web.UI.Page()
+        comm_fun.mesbox(page, "hello")
+        comm_fun.RegisterScript(page, "focus", "document.body.focus();")
+        Assert.True(page.ClientScript.IsStartupScriptRegistered(page.GetType(), "focus"))
+    End Sub
+
+    <Fact>
     Public Sub text_encoding_follows_the_byte_order_mark()
         Assert.Equal(Text.Encoding.Unicode, comm_fun.GetTxtEncoding(New Byte() {&HFF, &HFE, 0}))
         Assert.Equal(Text.Encoding.BigEndianUnicode, comm_fun.GetTxtEncoding(New Byte() {&HFE, &HFF}))
