@@ -16,15 +16,17 @@ Public Class GPS
     Public Shared Sub save(ByVal id As String, ByVal lat As String, ByVal lng As String)
         ' Ids that differ only in case share one entry.
         Dim str As String = id.ToLower()
-        If hat.ContainsKey(str) Then
-            hat(str).lat = CDec(lat)
-            hat(str).lng = CDec(lng)
-        Else
-            Dim pt As New GPSpoint()
-            pt.lat = CDec(lat)
-            pt.lng = CDec(lng)
-            hat.Add(str, pt)
-        End If
+        SyncLock hat
+            If hat.ContainsKey(str) Then
+                hat(str).lat = CDec(lat)
+                hat(str).lng = CDec(lng)
+            Else
+                Dim pt As New GPSpoint()
+                pt.lat = CDec(lat)
+                pt.lng = CDec(lng)
+                hat.Add(str, pt)
+            End If
+        End SyncLock
 
     End Sub
 
@@ -33,11 +35,13 @@ Public Class GPS
     ''' </summary>
     Public Shared Function find(ByVal id As String) As GPSpoint
         Dim str As String = id.ToLower()
-        If hat.ContainsKey(str) Then
-            Return hat(str)
-        Else
-            Return Nothing
-        End If
+        SyncLock hat
+            If hat.ContainsKey(str) Then
+                Return hat(str)
+            Else
+                Return Nothing
+            End If
+        End SyncLock
 
     End Function
 

@@ -361,7 +361,7 @@ Public Class quavoVia
         str.Append("<FromUserName><![CDATA[" & request_xml.ToUserName & "]]></FromUserName>")
         str.Append("<CreateTime>" & comm_fun.ConvertDateTimeInt(System.DateTime.Now).ToString() & "</CreateTime>")
         str.Append("<MsgType><![CDATA[news]]></MsgType>")
-        str.Append("<ArticleCount>3</ArticleCount>")
+        str.Append("<ArticleCount>2</ArticleCount>")
         str.Append("<Articles>")
 
         str.Append("<item>")

@@ -81,7 +81,7 @@ Public Class test2
         ans = GetDataFromUrl(url, json)
         code = JsonConvert.DeserializeObject(Of QRcodeTicket)(ans)
 
-        img.ImageUrl = "https://mp.weixin.qq.com/cgi-bin/showqrcode?ticket=" & code.ticket
+        img.ImageUrl = "https://mp.weixin.qq.com/cgi-bin/showqrcode?ticket=" & HttpUtility.UrlEncode(code.ticket)
     End Sub
 
 
@@ -108,6 +108,7 @@ Public Class test2
             Response.Write("count=" & openlist.count & "<br>" & vbCrLf)
             Response.Write("next_openid=" & openlist.next_openid & "<br><br>" & vbCrLf)
 
+            ListBox1.Items.Clear()
             For Each item As String In openlist.data.openid
                 ListBox1.Items.Add(item)
             Next

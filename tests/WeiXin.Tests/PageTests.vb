@@ -2,6 +2,7 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Http
 Imports System.Security.Cryptography
+Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' The jobs that need no database, run against the site.
@@ -90,6 +91,8 @@ Public Class PageTests
         Assert.Contains("<MsgType><![CDATA[news]]></MsgType>", reply)
         Assert.Contains("iphone2.JPG", reply)
         Assert.DoesNotContain("DELL", reply)
+        Assert.Contains("<ArticleCount>2</ArticleCount>", reply)
+        Assert.Equal(2, Regex.Matches(reply, "<item>").Count)
     End Sub
 
     <Fact>

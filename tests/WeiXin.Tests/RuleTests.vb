@@ -39,6 +39,11 @@ Public Class RuleTests
         Assert.Equal(116.4D, point.lng)
         Assert.ThrowsAny(Of Exception)(Sub() GPS.save("o_rule_bad", "", "1"))
         Assert.Null(GPS.find("o_rule_bad"))
+
+        Threading.Tasks.Parallel.For(0, 20000, Sub(i) GPS.save("o_rule_many_" & i, "23.1", "113.3"))
+        For i As Integer = 0 To 19999
+            Assert.NotNull(GPS.find("o_rule_many_" & i))
+        Next
     End Sub
 
     <Fact>

@@ -32,6 +32,7 @@ Public Class WeChatAdminTests
         Assert.Matches("^[0-9a-f]{32}$", token)
         Assert.Contains(token & "<br>", page)
         Assert.Contains("7200<br>", page)
+        Assert.Equal(Net.HttpStatusCode.Forbidden, site.get_page("token.txt").StatusCode)
     End Sub
 
     <Fact>
@@ -68,8 +69,8 @@ Public Class WeChatAdminTests
         Dim page As String = click("btn_create_qrcode")
         Dim tickets As MatchCollection = Regex.Matches(page, "showqrcode\?ticket=([^""]+)""")
         Assert.Equal(2, tickets.Count)
-        Assert.Equal("QR_LIMIT_SCENE:0", Text.Encoding.UTF8.GetString(Convert.FromBase64String(tickets(0).Groups(1).Value)))
-        Assert.Equal("QR_LIMIT_SCENE:1", Text.Encoding.UTF8.GetString(Convert.FromBase64String(tickets(1).Groups(1).Value)))
+        Assert.Equal("QR_LIMIT_SCENE:0", Text.Encoding.UTF8.GetString(Convert.FromBase64String(Net.WebUtility.UrlDecode(tickets(0).Groups(1).Value))))
+        Assert.Equal("QR_LIMIT_SCENE:1", Text.Encoding.UTF8.GetString(Convert.FromBase64String(Net.WebUtility.UrlDecode(tickets(1).Groups(1).Value))))
     End Sub
 
     <Fact>
