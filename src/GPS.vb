@@ -8,7 +8,7 @@ Public Class GPS
     ''' <summary>
     ''' Shared by all requests and held only in process memory.
     ''' </summary>
-    Private Shared hat As Dictionary(Of String, GPSpoint) = New Dictionary(Of String, GPSpoint)
+    Private Shared points As Dictionary(Of String, GPSpoint) = New Dictionary(Of String, GPSpoint)
 
     ''' <summary>
     ''' CDec throws on empty or non-numeric text. An existing point is updated in place.
@@ -16,15 +16,15 @@ Public Class GPS
     Public Shared Sub save(ByVal id As String, ByVal lat As String, ByVal lng As String)
         ' Ids that differ only in case share one entry.
         Dim str As String = id.ToLower()
-        SyncLock hat
-            If hat.ContainsKey(str) Then
-                hat(str).lat = CDec(lat)
-                hat(str).lng = CDec(lng)
+        SyncLock points
+            If points.ContainsKey(str) Then
+                points(str).lat = CDec(lat)
+                points(str).lng = CDec(lng)
             Else
                 Dim pt As New GPSpoint()
                 pt.lat = CDec(lat)
                 pt.lng = CDec(lng)
-                hat.Add(str, pt)
+                points.Add(str, pt)
             End If
         End SyncLock
 
@@ -35,9 +35,9 @@ Public Class GPS
     ''' </summary>
     Public Shared Function find(ByVal id As String) As GPSpoint
         Dim str As String = id.ToLower()
-        SyncLock hat
-            If hat.ContainsKey(str) Then
-                Return hat(str)
+        SyncLock points
+            If points.ContainsKey(str) Then
+                Return points(str)
             Else
                 Return Nothing
             End If
