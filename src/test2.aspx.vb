@@ -88,10 +88,10 @@ Public Class test2
     Private Class OpenList
         Public total As String
         Public count As String
-        Public data As Data1 = New Data1
+        Public data As OpenIdData = New OpenIdData
         Public next_openid As String
     End Class
-    Private Class Data1
+    Private Class OpenIdData
         Public openid As List(Of String) = New List(Of String)
     End Class
 
@@ -139,7 +139,7 @@ Public Class test2
         End Try
     End Sub
 
-    Private Function CreateMenu2() As String
+    Private Function GetMenuJson() As String
         Dim jsonfile As String
         Dim ans As String
         jsonfile = Server.MapPath(".") & "\menu.txt"
@@ -152,7 +152,7 @@ Public Class test2
     Protected Sub btn_create_menu_Click(sender As Object, e As EventArgs) Handles btn_create_menu.Click
         Try
             Dim token As String = GetToken()
-            Dim json As String = CreateMenu2()
+            Dim json As String = GetMenuJson()
             Dim url As String = System.Configuration.ConfigurationManager.AppSettings("WeiXinApiUrl") & "/cgi-bin/menu/create?access_token=" & token
             Dim ans As String = GetDataFromUrl(url, json)
             Dim result As ActionResult = JsonConvert.DeserializeObject(Of ActionResult)(ans)
