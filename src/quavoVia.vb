@@ -198,12 +198,12 @@ Public Class quavoVia
 
         Dim strSql As String
         strSql = "select (select CBC_DESC from E_CENTER_BELONG_CITY where CBC_CODE=CE_BELONG_CITY) 'city',ce_desc,CE_GPS_LAT,CE_GPS_LNG from E_CENTER where (CE_GPS_LAT is not null) and (CE_GPS_LNG is not null)"
-        Dim sql As SqlConnection
-        sql = comm_fun.get_si_cn()
-        Dim t As DataTable = comm_fun.GetDatatable(strSql, sql)
+        Dim cn As SqlConnection
+        cn = comm_fun.get_si_cn()
+        Dim t As DataTable = comm_fun.GetDatatable(strSql, cn)
 
-        sql.Close()
-        sql.Dispose()
+        cn.Close()
+        cn.Dispose()
 
         System.Web.HttpContext.Current.Cache.Insert("center", t, Nothing, Date.MaxValue, TimeSpan.FromMinutes(30), System.Web.Caching.CacheItemPriority.Normal, Nothing)
 
@@ -249,10 +249,10 @@ Public Class quavoVia
 
     Private Function get_distance(ByVal from_x As Decimal, ByVal from_y As Decimal, ByVal to_x As String, ByVal to_y As String) As Decimal
 
-        Dim step1 As Double = Math.Abs(Convert.ToDouble(from_x) - Convert.ToDouble(to_x))
-        Dim step2 As Double = Math.Abs(Convert.ToDouble(from_y) - Convert.ToDouble(to_y))
+        Dim dx As Double = Math.Abs(Convert.ToDouble(from_x) - Convert.ToDouble(to_x))
+        Dim dy As Double = Math.Abs(Convert.ToDouble(from_y) - Convert.ToDouble(to_y))
 
-        Return Math.Pow(step1, 2) + Math.Pow(step2, 2)
+        Return Math.Pow(dx, 2) + Math.Pow(dy, 2)
 
     End Function
 
@@ -313,8 +313,8 @@ Public Class quavoVia
 
     Public Shared Function SHA1(ByVal toCryString As String) As String
         Dim sha As New SHA1CryptoServiceProvider
-        Dim inStr As Byte() = System.Text.Encoding.Default.GetBytes(toCryString)
-        SHA1 = BitConverter.ToString(sha.ComputeHash(inStr)).ToLower().Replace("-", "")
+        Dim bytes As Byte() = System.Text.Encoding.Default.GetBytes(toCryString)
+        SHA1 = BitConverter.ToString(sha.ComputeHash(bytes)).ToLower().Replace("-", "")
     End Function
 
     Private Function GetWelcomeXml(ByVal request_xml As RequestXML) As String

@@ -28,8 +28,6 @@ Public Class RequestXML
         requestXmlDoc.LoadXml(post_xml)
         '得到根节点
         Dim requestNode As XmlElement = requestXmlDoc.DocumentElement
-        '获取请求的消息类型
-        Dim requestMsgType As String = requestNode.SelectSingleNode("MsgType").InnerText
 
         ToUserName = requestNode.SelectSingleNode("ToUserName").InnerText
         FromUserName = requestNode.SelectSingleNode("FromUserName").InnerText
