@@ -53,10 +53,10 @@ Public Class login
             Dim url As String = ConfigurationManager.AppSettings("App_LoginURL")
             Dim ip As String = ConfigurationManager.AppSettings("App_LoginIP")
             If Not Request.ServerVariables("HTTP_REFERER") Is Nothing Then
-                Dim win As String = Request.ServerVariables("HTTP_REFERER").Trim().ToLower()
-                If Not win.Equals("") Then
+                Dim referer As String = Request.ServerVariables("HTTP_REFERER").Trim().ToLower()
+                If Not referer.Equals("") Then
 
-                    If win = url.ToLower() OrElse win = ip.ToLower() Then
+                    If referer = url.ToLower() OrElse referer = ip.ToLower() Then
 
                         For index As Integer = 0 To Request.Form.Keys.Count - 1
                             If Request.Form.Keys.Item(index) = "txt_UserID" Then
@@ -101,7 +101,6 @@ Public Class login
             par.Add(New SqlParameter("@ur_user_id", LoginUserID))
             Dim ds As DataSet = GetDataSet(sb.ToString, Gobj_cn, par)
             Dim dt_user As DataTable = ds.Tables(0)
-            Dim dt As DataTable = ds.Tables(1)
 
             ' 没有找到用户
             If dt_user.Rows.Count = 0 Then
@@ -124,7 +123,7 @@ Public Class login
                     Dim dr_HR As DataRow = dt_HR.Rows(0)
                     HR_Email = dr_HR("ce_contact").ToString + "," + dr_HR("ce_email").ToString
                 End If
-                Dim str_str As String = "登录密码错误超过10次或者帐号未激活。\n请联系当地HR激活账号:\n" + HR_Email
+                Dim str_msg As String = "登录密码错误超过10次或者帐号未激活。\n请联系当地HR激活账号:\n" + HR_Email
                 Dim usage_param As New List(Of SqlParameter)
                 usage_param.Add(New SqlParameter("@us_user_id", LoginUserID))
                 usage_param.Add(New SqlParameter("@us_password", ""))
@@ -139,7 +138,7 @@ Public Class login
                 Next
                 cmd_usage.ExecuteNonQuery()
                 action("LOGIN", False, "User Inactive", Gobj_cn)
-                mesbox(Me, str_str)
+                mesbox(Me, str_msg)
                 Exit Sub
             End If
 
@@ -160,12 +159,12 @@ Public Class login
                     If times > 10 Then
                         times = 10
                     End If
-                    Dim temp_time As Integer = 10 - times
-                    Dim str_str As String = "您的登录密码输入错误，还有 " & temp_time & " 次机会。" & _
+                    Dim left_times As Integer = 10 - times
+                    Dim str_msg As String = "您的登录密码输入错误，还有 " & left_times & " 次机会。" & _
                         "\n如果你忘记密码, 请点击 '忘记密码' 并通过邮箱取回密码。" & _
                         "\n如仍不能登录系统， 请联系人事部门同事。"
 
-                    mesbox(Me, str_str)
+                    mesbox(Me, str_msg)
                     Exit Sub
                 End If
             End If
@@ -187,15 +186,15 @@ Public Class login
             Response.Cookies("SY_SMTP").Value = Server.UrlEncode(convert_string(dr_mail("SY_SMTP")))
             Response.Cookies("SY_SEND_MAIL_USER_EMAIL").Value = Server.UrlEncode(convert_string(dr_mail("SY_SEND_MAIL_USER_EMAIL")))
 
-            Dim dr_fun As DataTable
+            Dim dt_fun As DataTable
             Dim sql_fun_right As String = "select fn_group,fn_code,(fn_code+' '+fn_desc) as fn_desc,fn_file_location from e_payroll_function" & _
             " where fn_group<>'A' and fn_code in (select distinct uf_fn_code from e_payroll_user_function where uf_user_id=@uf_user_id)"
             Dim par_fun As New List(Of SqlParameter)
             par_fun.Add(New SqlParameter("@uf_user_id", LoginUserID))
 
-            dr_fun = GetDatatable(sql_fun_right, Gobj_cn, par_fun)
+            dt_fun = GetDatatable(sql_fun_right, Gobj_cn, par_fun)
             Dim temp_fn_code As String = ""
-            For Each row_fun As DataRow In dr_fun.Rows
+            For Each row_fun As DataRow In dt_fun.Rows
                 temp_fn_code = temp_fn_code & row_fun("fn_code").ToString & ","
             Next
             If temp_fn_code = "" Then
@@ -214,21 +213,18 @@ Public Class login
 
             Dim str_key As String = Request.QueryString("key")
             If Not IsNothing(str_key) Then
-                Dim str_url_key As String = Request.QueryString("key")
-                Response.Redirect("hr/hr_view_detail.aspx?key=" & HttpUtility.UrlEncode(str_url_key))
+                Response.Redirect("hr/hr_view_detail.aspx?key=" & HttpUtility.UrlEncode(str_key))
                 Exit Sub
             End If
 
             Dim str_key_apply_history As String = Request.QueryString("key_apply_history")
             If Not IsNothing(str_key_apply_history) Then
-                Dim str_url_key_apply_history As String = Request.QueryString("key_apply_history")
-                Response.Redirect("hr/hr_apply_history.aspx?key_apply_history=" & HttpUtility.UrlEncode(str_url_key_apply_history))
+                Response.Redirect("hr/hr_apply_history.aspx?key_apply_history=" & HttpUtility.UrlEncode(str_key_apply_history))
                 Exit Sub
             End If
 
             Dim str_key_assess As String = Request.QueryString("key_assess")
             If Not IsNothing(str_key_assess) Then
-                Dim str_url_key_assess As String = Request.QueryString("key_assess")
                 Response.Redirect("probation_assess/assess_recording_detail.aspx?key_assess=" & HttpUtility.UrlEncode(str_key_assess))
                 Exit Sub
             End If
@@ -323,11 +319,11 @@ Public Class login
             Dim sql As String
             Dim par As List(Of SqlParameter)
             Dim dr_user, dr As DataRow
-            Dim str_userName, str_pwd, str_userEmail, str_adminEmail, str_content, str_msg, str_smtp As String
+            Dim str_userName, str_pwd, str_userEmail, str_adminEmail, str_content, str_msg As String
             sql = "select ur_active,ur_name,ur_password,ur_email from e_user where ur_user_id=@ur_user_id;select sy_password_period,sy_smtp,sy_send_mail_user_email from e_system"
             par = New List(Of SqlParameter)
             par.Add(New SqlParameter("@ur_user_id", txt_ID.Text.Trim))
-            ds = GetDataSet(sql.ToString, Gobj_cn, par)
+            ds = GetDataSet(sql, Gobj_cn, par)
             dt_user = ds.Tables(0)
             dt = ds.Tables(1)
             If dt_user.Rows.Count() = 0 Then
@@ -367,7 +363,6 @@ Public Class login
 
             dr = dt.Rows(0)
             str_adminEmail = convert_string(dr("sy_send_mail_user_email"))
-            str_smtp = convert_string(dr("sy_smtp"))
 
             Dim objP As New Password_Encrypt_ASC.Password_Encrypt_ASC
             '拼接邮件内容
@@ -413,8 +408,6 @@ Public Class login
     Private Function change_active(ByVal cn As SqlConnection) As String
 
         Dim result As String
-        Dim int_success As Integer = 0
-        Dim str_ip As String = Request.ServerVariables("REMOTE_ADDR")
         Dim cmd As New SqlCommand("pr_user_active_edit", cn)
         cmd.CommandType = CommandType.StoredProcedure
 
