@@ -10,8 +10,8 @@ Imports System.Web.UI
 Public Class VerifyCode
     Inherits System.Web.UI.Page
 
-    Private Const PI1 As Double = 3.14159265358979
-    Private Const PI2 As Double = 6.28318530717959
+    Private Const PI1 As Double = Math.PI
+    Private Const PI2 As Double = 2 * Math.PI
 
 
     Protected Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -56,7 +56,7 @@ Public Class VerifyCode
 
     '计算字符串像素长度，作用：根据实际字符长度动态生成图片
     Public Shared Function GetWidth(ByVal txt As String, ByVal font_name As String, ByVal font_size As Integer) As Integer
-        Dim f_size As New SizeF()
+        Dim f_size As SizeF
         Dim f As New Font(font_name, font_size)
         Dim startPoint As New PointF(0, 0)
         Dim drawFormat As New StringFormat(StringFormat.GenericTypographic)
@@ -67,17 +67,15 @@ Public Class VerifyCode
     End Function
 
     Public Shared Function CreateVerifyImage() As IO.MemoryStream
-        Dim randchar As String = RndNumber()   '生成随机算式
+        Dim RndQuest As String = RndNumber()   '生成随机算式
         Dim minteger As Int32
         Dim mrnd As Single
         Dim mBrush As Brush
-        Dim mBrush_s As Brush
-        mBrush = Brushes.DimGray
-        mBrush_s = Brushes.Black
+        mBrush = Brushes.Black
 
         Dim intFontSize As Integer = 15
         Dim mfont As Font = New Font("Arial", intFontSize, FontStyle.Strikeout)
-        Dim intWidth As Integer = (Int(Len(randchar)) * intFontSize) - 50
+        Dim intWidth As Integer = (Len(RndQuest) * intFontSize) - 50
         Dim bmp As New Bitmap(intWidth, 22)  '这里是图片的大小。可以更改
         Dim g As Graphics = Graphics.FromImage(bmp)
 
@@ -92,19 +90,19 @@ Public Class VerifyCode
 
         Dim i As Integer = 0
         Dim x1 As Single
-        Dim y2 As Single
-        Dim x2 As Single
         Dim y1 As Single
+        Dim x2 As Single
+        Dim y2 As Single
         Dim errx As Integer
         While i <= 2
             Randomize()  '随机取随机数种子，保证每次不同
             x1 = bmp.Width * Rnd()  '随机取随机数0-1
-            y2 = bmp.Height * Rnd()
-            x2 = bmp.Width * Rnd()
             y1 = bmp.Height * Rnd()
+            x2 = bmp.Width * Rnd()
+            y2 = bmp.Height * Rnd()
 
             errx = 1
-            g.DrawLine(New Pen(Brushes.Gray, errx), x1, y2, x2, y1)
+            g.DrawLine(New Pen(Brushes.Gray, errx), x1, y1, x2, y2)
 
             i = i + 1
         End While
@@ -117,38 +115,38 @@ Public Class VerifyCode
         While i <= 10
             Randomize()  '随机取随机数种子，保证每次不同
             x1 = bmp.Width * Rnd()  '随机取随机数0-1
-            y2 = bmp.Height * Rnd()
+            y1 = bmp.Height * Rnd()
 
             rRed = random.Next(255) Mod 128 + 128
             rGreen = random.Next(255) Mod 128 + 128
             rBlue = random.Next(255) Mod 128 + 128
-            g.DrawRectangle(New Pen(Color.FromArgb(rRed, rGreen, rBlue), errp), x1, y2, 1, 1)
+            g.DrawRectangle(New Pen(Color.FromArgb(rRed, rGreen, rBlue), errp), x1, y1, 1, 1)
             i = i + 1
         End While
 
         ' 文字溢出边界控制
         x1 = 16 * Rnd() - 6
-        y2 = 0
+        y1 = 0
         mrnd = Rnd()
         If mrnd > 0.9 Then
             i = 1
             While i >= 0
-                g.DrawString(randchar, mfont, Brushes.LightBlue, x1 - i, y2 + i)
+                g.DrawString(RndQuest, mfont, Brushes.LightBlue, x1 - i, y1 + i)
                 i = i - 1
             End While
         End If
 
         ' 写验证码
-        g.DrawString(randchar, mfont, mBrush_s, x1, y2)
+        g.DrawString(RndQuest, mfont, mBrush, x1, y1)
         Dim ArrstrVerifyChar() As String
 
-        ArrstrVerifyChar = Split(randchar, " ")
+        ArrstrVerifyChar = Split(RndQuest, " ")
 
         If ArrstrVerifyChar.Length > 3 Then
-            If ArrstrVerifyChar(1).ToString = "x" Then
+            If ArrstrVerifyChar(1) = "x" Then
                 minteger = CInt(ArrstrVerifyChar(0)) * CInt(ArrstrVerifyChar(2))
             Else
-                If ArrstrVerifyChar(1).ToString = "+" Then
+                If ArrstrVerifyChar(1) = "+" Then
                     minteger = CInt(ArrstrVerifyChar(0)) + CInt(ArrstrVerifyChar(2))
                 Else
                     minteger = CInt(ArrstrVerifyChar(0)) - CInt(ArrstrVerifyChar(2))
@@ -187,12 +185,12 @@ Public Class VerifyCode
     Public Shared Function RndNumber() As String
         Dim RndQuest As String = ""
         Dim x, y, z As Integer
-        Dim wx As Random = New Random
-        x = wx.Next(1, 100)
+        Dim random As Random = New Random
+        x = random.Next(1, 100)
 
-        y = wx.Next(1, 100)
+        y = random.Next(1, 100)
 
-        z = wx.Next(1, 3)
+        z = random.Next(1, 3)
         Select Case z.ToString
             Case "1"
                 RndQuest = x.ToString & " + " & y.ToString & " =  "
@@ -204,9 +202,9 @@ Public Class VerifyCode
                 Else
                     Dim xx, yy As Integer
 
-                    xx = wx.Next(1, 10)
+                    xx = random.Next(1, 10)
 
-                    yy = wx.Next(1, 10)
+                    yy = random.Next(1, 10)
                     RndQuest = xx.ToString & " x " & yy.ToString & " =  "
                     RndQuest = RndQuest & "?"
                 End If
@@ -242,9 +240,9 @@ Public Class VerifyCode
 
         Dim dBaseAxisLen As Double
         If bXDir Then
-            dBaseAxisLen = CDbl(destBmp.Height)
+            dBaseAxisLen = destBmp.Height
         Else
-            dBaseAxisLen = CDbl(destBmp.Width)
+            dBaseAxisLen = destBmp.Width
         End If
 
         ' 扭曲图像
@@ -252,9 +250,9 @@ Public Class VerifyCode
             For j As Integer = 0 To destBmp.Height - 1
                 Dim dx As Double = 0
                 If bXDir Then
-                    dx = CDbl(PI2 * j / dBaseAxisLen)
+                    dx = PI2 * j / dBaseAxisLen
                 Else
-                    dx = CDbl(PI2 * i / dBaseAxisLen)
+                    dx = PI2 * i / dBaseAxisLen
                 End If
                 dx += dPhase
                 Dim dy As Double = Math.Sin(dx)
