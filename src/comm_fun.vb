@@ -365,7 +365,6 @@ Public Class comm_fun
 
     Public Shared Function ExecuteNonQuery(ByRef Mstrsql As String, ByVal command_type As CommandType, ByVal cn As SqlConnection, Optional ByVal List As Queue(Of SqlParameter) = Nothing, Optional ByVal myTrans As SqlClient.SqlTransaction = Nothing, Optional ByVal bNeedCloseConn As Boolean = True) As Boolean
         Dim Mcmd As SqlClient.SqlCommand
-        Dim Mcount As Integer
 
         If myTrans Is Nothing Then
             Mcmd = New SqlClient.SqlCommand(Mstrsql, cn)
@@ -943,7 +942,7 @@ Public Class comm_fun
             Return ""
         End If
         ' Appending "-01" makes "yyyy-mm" parse as the first day of that month.
-        mstrdate = mstrdate & "" & "-01"
+        mstrdate = mstrdate & "-01"
         If IsDate(mstrdate) Then
             If Year(CDate(mstrdate)) < 1900 Then
                 Return "Invalid '" & mfieldname & "'. Year should later than 1900."
@@ -1073,7 +1072,6 @@ Public Class comm_fun
 
     Public Shared Function check_email_format(ByVal mStrEmail As String) As String
         Dim Marr_string As Array
-        Dim mStrEmail_split As String
         Dim mstrError As String
         Marr_string = Nothing
         ' A ".." anywhere is refused before splitting.
@@ -1242,7 +1240,7 @@ Public Class comm_fun
 
             '第三步，进行文件大小检查
             '上传的文件大小 单位byte
-            If dbl_file_size_kb > 0 AndAlso Convert.ToDouble(bfu_upload_file.PostedFile.ContentLength) > dbl_file_size_kb * 1024 Then
+            If dbl_file_size_kb > 0 AndAlso bfu_upload_file.PostedFile.ContentLength > dbl_file_size_kb * 1024 Then
                 Dim dbl_file_size_mb As Double = 0
                 ' The message uses whole MB when the limit is at least 1024 KB, rounded down. For
                 ' example 1536 KB shows "1MB", and 500 KB shows "500KB".
